@@ -57,5 +57,7 @@ Public Module Variabili
     Public timbrate As New List(Of garvarenTimbrate)
     Public utenti As New List(Of garvarenUtenti)
     Public allarmi As New List(Of garvarenAllarmi)
+    Public Dispositivi() As garvarenDevice
+    Public fnCommHandleIndex As Integer
 
 End Module

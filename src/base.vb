@@ -11,7 +11,7 @@ Imports System.Windows.Forms
 ''' terminal is connected at a time. Each public command connects, works and disconnects for every
 ''' device in turn.
 ''' </summary>
-Module base
+Public Module base
     Public Ubicazioni As String
     ''' <summary>
     ''' This sets SizeConst of the BELLINFO arrays, so changing it changes the byte layout exchanged
@@ -1272,7 +1272,7 @@ Module base
         Dim lDateTime As String
         lRet = CStr(anCount) + vbTab + CStr(aSEnrollNumber) + vbTab + CStr(aVerifyMode) + vbTab + CStr(aInOutMode) + vbTab
         lDateTime = Trim(Str(Year(adwDate))) & "/" & Format(Month(adwDate), "0#") & "/" & _
-        Format(Day(adwDate), "0#") & " " & _
+        Format(DateAndTime.Day(adwDate), "0#") & " " & _
         Format(Hour(adwDate), "0#") & ":" & _
         Format(Minute(adwDate), "0#") & ":" & _
         Format(Second(adwDate), "0#")
@@ -1368,6 +1368,17 @@ Module base
     End Sub
 
     Public mPassEncryptKey As Long
+    ''' <summary>
+    ''' Turns a card (backup 11) or password (backup 10) text into the number the terminal stores.
+    ''' Only passwords are mixed with mPassEncryptKey; with the key at its default the number is the text.
+    ''' </summary>
+    Public Function CreatePassEnrollData(ByVal BackupNumber As Integer, ByVal Testo As String, ByVal Lunghezza As Integer) As Long
+        CreatePassEnrollData = CLng(Val(Left(Testo, Lunghezza)))
+        If BackupNumber = 10 Then CreatePassEnrollData = CreatePassEnrollData Xor mPassEncryptKey
+    End Function
+    Public Function PassDecrypt(ByVal Valore As Long) As String
+        Return CStr(Valore Xor mPassEncryptKey)
+    End Function
     Public regAzienda As String = ""
     Public regSeriale As String = ""
     Public DeviceAttivo As Boolean = False
@@ -1798,7 +1809,7 @@ Module base
         objWriter.WriteAttributeString("type", "System.Configuration.UserSettingsGroup, System, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089")
         ' sezione
         objWriter.WriteStartElement("section")
-        objWriter.WriteAttributeString("name", "garvarenAttendant.My.MySettings")
+        objWriter.WriteAttributeString("name", "pelvoVex.My.MySettings")
         objWriter.WriteAttributeString("type", "System.Configuration.ClientSettingsSection, System, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089")
         objWriter.WriteAttributeString("allowExeDefinition", "MachineToLocalUser")
         objWriter.WriteAttributeString("requirePermission", "false")
@@ -1814,7 +1825,7 @@ Module base
         objWriter.WriteEndElement()
         ' Parametri TABLE 
         objWriter.WriteStartElement("userSettings")
-        objWriter.WriteStartElement("garvarenAttendant.My.MySettings")
+        objWriter.WriteStartElement("pelvoVex.My.MySettings")
         ' indirizzo IP
         objWriter.WriteStartElement("setting")
         objWriter.WriteAttributeString("name", "Device_IP")
