@@ -28,9 +28,12 @@ Public Module SDK
         Dim NomeFile As String = "terminale_" & Numero & ".txt"
         If Not IO.File.Exists(NomeFile) Then Return -1
         UltimoHandle += 1
-        Aperti(UltimoHandle) = New Terminale With {.NomeFile = NomeFile,
-            .Righe = IO.File.ReadAllLines(NomeFile).Where(Function(r) r <> "").Select(Function(r) r.Split(";"c)).ToList()}
+        Aperti(UltimoHandle) = New Terminale With {.NomeFile = NomeFile, .Righe = Leggi(NomeFile).ToList()}
         Return UltimoHandle
+    End Function
+
+    Private Function Leggi(ByVal NomeFile As String) As IEnumerable(Of String())
+        Return IO.File.ReadAllLines(NomeFile).Where(Function(r) r <> "").Select(Function(r) r.Split(";"c))
     End Function
 
     ''' <summary>
@@ -47,6 +50,10 @@ Public Module SDK
         Aperti(Handle).Righe.RemoveAll(Function(r) r(0) = Riga(0) AndAlso r.Skip(1).Take(Chiavi).SequenceEqual(Riga.Skip(1).Take(Chiavi)))
         Aperti(Handle).Righe.Add(Riga)
     End Sub
+
+    Private Function Esadecimale(ByVal Dati() As Byte) As String
+        Return BitConverter.ToString(Dati).Replace("-", "")
+    End Function
 
     Private Sub Copia(ByVal Esadecimale As String, ByVal Dati() As Byte)
         For i As Integer = 0 To Math.Min(Esadecimale.Length \ 2, Dati.Length) - 1
@@ -97,7 +104,7 @@ Public Module SDK
     End Function
 
     Public Function FK_SetBellTime(ByVal Handle As Integer, ByVal Quante As Integer, ByVal Dati() As Byte) As Integer
-        Sostituisci(Handle, 0, "CAMPANELLE", CStr(Quante), BitConverter.ToString(Dati).Replace("-", ""))
+        Sostituisci(Handle, 0, "CAMPANELLE", CStr(Quante), Esadecimale(Dati))
         Return 1
     End Function
 
@@ -114,7 +121,7 @@ Public Module SDK
     End Function
 
     Public Function FK_USBLoadGeneralLogDataFromFile(ByVal Handle As Integer, ByVal NomeFile As String) As Integer
-        Aperti(Handle).Timbrate = New Queue(Of String())(IO.File.ReadAllLines(NomeFile).Select(Function(r) r.Split(";"c)).Where(Function(r) r(0) = "TIMBRATA"))
+        Aperti(Handle).Timbrate = New Queue(Of String())(Leggi(NomeFile).Where(Function(r) r(0) = "TIMBRATA"))
         Return 1
     End Function
 
@@ -198,7 +205,7 @@ Public Module SDK
     End Function
 
     Public Function FK_PutEnrollData(ByVal Handle As Integer, ByVal Utente As Integer, ByVal Backup As Integer, ByVal Privilegio As Integer, ByVal Dati() As Byte, ByVal Valore As Integer) As Integer
-        Sostituisci(Handle, 2, "ISCRIZIONE", CStr(Utente), CStr(Backup), CStr(Privilegio), CStr(Valore), If(Backup = 0, BitConverter.ToString(Dati).Replace("-", ""), ""))
+        Sostituisci(Handle, 2, "ISCRIZIONE", CStr(Utente), CStr(Backup), CStr(Privilegio), CStr(Valore), If(Backup = 0, Esadecimale(Dati), ""))
         Return 1
     End Function
 
