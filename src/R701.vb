@@ -1,8 +1,8 @@
 Public Class R701
 
     ''' <summary>
-    ''' Returns True only when _Device_Connect reports 0; any exception while connecting, writing or
-    ''' disconnecting yields False.
+    ''' Returns True only when _Device_Connect reports 0; any exception while connecting or writing
+    ''' yields False. The terminal is disconnected in either case.
     ''' </summary>
     Public Function Utenti_Invia(ByVal Dispositivo As garvarenDevice, ByVal Listautenti As List(Of garvarenUtenti)) As Boolean
         Utenti_Invia = True
@@ -21,11 +21,11 @@ Public Class R701
             End If
 
 
-            _Device_Disconnect(fnCommHandleIndex)
-
         Catch ex As Exception
             Utenti_Invia = False
 
+        Finally
+            _Device_Disconnect(fnCommHandleIndex)
         End Try
 
     End Function

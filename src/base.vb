@@ -97,7 +97,9 @@ Public Module base
     ''' <summary>
     ''' Loads the terminals from settings. Device_Connection, Device_IP, Device_Port and
     ''' Device_Location are semicolon lists read by position, so entry i of each describes
-    ''' Dispositivi(i). Each Device_Connection entry is "number:type", for example "3:2;4:0".
+    ''' Dispositivi(i). Each Device_Connection entry is "number:type", for example "3:2;4:0". A
+    ''' missing entry gives an empty IP or location and port 0; an entry past the last device is
+    ''' left out.
     ''' </summary>
     Public Sub ConfigurazioneIniziale()
         Dim Lettori() As String
@@ -130,7 +132,7 @@ Public Module base
 
         If nLettori > 0 Then
             Lettori = Split(My.Settings.Device_IP, ";")
-            For ind As Integer = 0 To Lettori.Length - 1
+            For ind As Integer = 0 To nLettori - 1
                 Try
                     Dispositivi(ind).IndirizzoIP = Lettori(ind).Substring(0)
                 Catch ex As Exception
@@ -140,7 +142,7 @@ Public Module base
         End If
         If nLettori > 0 Then
             Lettori = Split(My.Settings.Device_Port, ";")
-            For ind As Integer = 0 To Lettori.Length - 1
+            For ind As Integer = 0 To nLettori - 1
                 Try
                     Dispositivi(ind).Porta = Lettori(ind).Substring(0)
                 Catch ex As Exception
@@ -152,7 +154,7 @@ Public Module base
         ' dropped only before the first non-empty one, so ";A;;B" gives "A;;B;".
         If nLettori > 0 Then
             Lettori = Split(My.Settings.Device_Location, ";")
-            For ind As Integer = 0 To Lettori.Length - 1
+            For ind As Integer = 0 To nLettori - 1
                 Try
                     Dispositivi(ind).Ubicazione = Lettori(ind).Substring(0)
                     If Ubicazioni = "" Then
@@ -548,8 +550,8 @@ Public Module base
     ''' <summary>
     ''' Connects to one terminal and stores the handle in fnCommHandleIndex. DeviceType 0 is USB, 1
     ''' is serial and 2 is network. Callers treat a return of 0 as success. That happens when the
-    ''' handle is positive, because retVal then keeps its default. On failure the non-positive
-    ''' handle is returned.
+    ''' handle is positive, because retVal then keeps its default. On failure the negative handle
+    ''' is returned, or -1 for a zero handle or an exception.
     ''' </summary>
     Public Function _Device_Connect(ByVal DeviceType As Byte, ByVal vnMachineNumber As Integer, ByVal vnCommPort As Integer, ByVal vnCommBaudrate As Integer, ByVal vnTimeOut As Long, _
                  ByVal vpszIPAddress As String, ByVal vpszNetPort As Integer, ByVal vpszNetPassword As Integer, ByVal vnProtocolType As Long) As Long
@@ -581,11 +583,12 @@ Public Module base
                 DeviceAttivo = True
             Else
                 ' non si collega encesso'
-                retVal = fnCommHandleIndex
+                retVal = Math.Min(fnCommHandleIndex, -1)
                 DeviceAttivo = False
             End If
         Catch ex As Exception
             MsgBox("Collegamento al dispositivo non riuscito.")
+            retVal = -1
             DeviceAttivo = False
         End Try
         Return retVal
@@ -594,8 +597,8 @@ Public Module base
         timbrate.Clear()
     End Sub
     ''' <summary>
-    ''' The terminal is disabled before its clock is set. A return of 0 from the disable call skips
-    ''' the update. DeviceNumber is not used; the module handle is.
+    ''' The terminal is disabled before its clock is set and enabled again after. A return of 0 from
+    ''' the disable call skips the update. DeviceNumber is not used; the module handle is.
     ''' </summary>
     Public Sub _SetDateTime(ByVal DeviceNumber As Integer, ByVal DataOra As Date)
         Dim iRet As Long
@@ -605,6 +608,7 @@ Public Module base
             iRet = FK_EnableDevice(fnCommHandleIndex, 0)
             If iRet <> 0 Then
                 iRet = FK_SetDeviceTime(fnCommHandleIndex, DataOra)
+                Call FK_EnableDevice(fnCommHandleIndex, 1)
                 If iRet <> 1 Then
                     Exit Sub
                 Else
@@ -853,13 +857,13 @@ Public Module base
                                     garvarenUtente = utenti(cardNumber)
                                     garvarenUtente.Impronta = vnCardNumber.ToString()
                                     garvarenUtente.MachinePrivilege = Admin
-                                    garvarenUtente.Stringa = bTmpData
+                                    garvarenUtente.Stringa = bTmpData.Clone()
                                     utenti(cardNumber) = garvarenUtente
                                 Case 10
                                     garvarenUtente = utenti(cardNumber)
                                     strEnrollName = PassDecrypt(vnCardNumber)
                                     If vnCardNumber > 0 Then
-                                        garvarenUtente.Password = vnCardNumber.ToString()
+                                        garvarenUtente.Password = strEnrollName
                                     End If
                                     garvarenUtente.MachinePrivilege = Admin
                                     utenti(cardNumber) = garvarenUtente
@@ -941,6 +945,7 @@ Public Module base
                         End Select
                     End If
                 Loop While iRet <> -7 AndAlso iRet <> -6 AndAlso iRet = 1
+                iRet = FK_EnableDevice(fnCommHandleIndex, 1)
             End If
         End If
     End Sub
@@ -1023,7 +1028,7 @@ Public Module base
     End Function
     ''' <summary>
     ''' Appends in the _presenze_exportTXT2 layout and creates the file if needed. Nothing is
-    ''' written when there are no records. Errors are swallowed and the result is always True.
+    ''' written when there are no records. A file that cannot be written gives False.
     ''' </summary>
     Public Function _presenze_exportTXTBat(ByVal FileName As String) As Boolean
         Dim iRec As Integer
@@ -1049,6 +1054,7 @@ Public Module base
                     Next
                 End Using
             Catch
+                Return False
             End Try
         End If
         Return True
@@ -1100,7 +1106,8 @@ Public Module base
     ''' <summary>
     ''' Writes utenti to the connected terminal. It first deletes every stored card and password on
     ''' the terminal, then writes the name, card and password of each user in list order. It closes
-    ''' the connection itself with FK_DisConnect.
+    ''' the connection itself with FK_DisConnect and clears DeviceAttivo, so the caller does not
+    ''' close it again.
     ''' </summary>
     Public Sub _User_WriteRecords(ByVal DeviceNumber As Integer)
         Dim vnEnrollNumber As Integer
@@ -1134,7 +1141,7 @@ Public Module base
 
                         Dim strCardID As String
                         ' Card and password are written as numbers through Val, so "00123" becomes
-                        ' "123" and empty or non-numeric text becomes "0".
+                        ' "123". Empty or non-numeric text becomes "0", and then nothing is stored.
                         strCardID = Val(utenti(Index - 1).CardID).ToString
                         vnCardNumber = CreatePassEnrollData(11, strCardID, Len(strCardID))
                         Try
@@ -1142,12 +1149,12 @@ Public Module base
                         Catch ex As Exception
                             ZeroMemory(bTmpData(0), 64)
                         End Try
-                        iErr = FK_PutEnrollData(fnCommHandleIndex, vnEnrollNumber, 11, utenti(Index - 1).MachinePrivilege, bTmpData, vnCardNumber)
+                        If strCardID <> "0" Then iErr = FK_PutEnrollData(fnCommHandleIndex, vnEnrollNumber, 11, utenti(Index - 1).MachinePrivilege, bTmpData, vnCardNumber)
 
                         Dim strPassWord As String
                         strPassWord = Val(utenti(Index - 1).Password).ToString
                         vnCardNumber = CreatePassEnrollData(10, strPassWord, Len(strPassWord))
-                        iErr = FK_PutEnrollData(fnCommHandleIndex, vnEnrollNumber, 10, utenti(Index - 1).MachinePrivilege, bTmpData, vnCardNumber)
+                        If strPassWord <> "0" Then iErr = FK_PutEnrollData(fnCommHandleIndex, vnEnrollNumber, 10, utenti(Index - 1).MachinePrivilege, bTmpData, vnCardNumber)
                         iErr = FK_GetEnrollData(fnCommHandleIndex, vnEnrollNumber, nFace, utenti(Index - 1).MachinePrivilege, utenti(Index - 1).Stringa, nFaceLen)
                         ' Save vnEnrollNumber ed
                         iErr = FK_SaveEnrollData(fnCommHandleIndex)
@@ -1157,6 +1164,7 @@ Public Module base
                     iret = FK_ENABLEDEVICE(fnCommHandleIndex, 1)
                 End If
                 FK_DisConnect(fnCommHandleIndex)
+                DeviceAttivo = False
             End If
         End If
     End Sub
@@ -1785,6 +1793,7 @@ Public Module base
                     Console.WriteLine(">")
             End Select
         Loop
+        reader.Close()
         Console.ReadLine()
 
     End Sub

@@ -7,6 +7,7 @@
 '   TIMBRATA;id;verify mode;in/out mode;yyyy-MM-dd HH:mm:ss;read (0 or 1)
 '   OROLOGIO;yyyy-MM-dd HH:mm:ss
 '   CAMPANELLE;count;buffer in hex
+'   DISABILITATO (while the terminal is disabled)
 ' Return codes: 1 done, 0 failed, -6 no such data, -7 after the last record.
 Public Module SDK
     Private Const FORMATO As String = "yyyy-MM-dd HH:mm:ss"
@@ -86,8 +87,14 @@ Public Module SDK
         Return 1
     End Function
 
+    ''' <summary>
+    ''' A disabled terminal stays so, across disconnects, until it is enabled again.
+    ''' </summary>
     Public Function FK_EnableDevice(ByVal Handle As Integer, ByVal Abilita As Integer) As Integer
-        Return If(Aperti.ContainsKey(Handle), 1, 0)
+        If Not Aperti.ContainsKey(Handle) Then Return 0
+        Aperti(Handle).Righe.RemoveAll(Function(r) r(0) = "DISABILITATO")
+        If Abilita = 0 Then Aperti(Handle).Righe.Add({"DISABILITATO"})
+        Return 1
     End Function
 
     Public Function FK_SetDeviceTime(ByVal Handle As Integer, ByVal DataOra As Date) As Integer

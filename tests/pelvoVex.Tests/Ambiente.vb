@@ -14,6 +14,7 @@ Public MustInherit Class Ambiente
         Directory.CreateDirectory(Cartella)
         Environment.CurrentDirectory = Cartella
         ConfigurazioneIniziale()
+        mPassEncryptKey = 0
         utenti.Clear()
         timbrate.Clear()
     End Sub

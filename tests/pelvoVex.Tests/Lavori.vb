@@ -11,6 +11,8 @@ Public Class Lavori
         Assert.Equal({"1 0  0  True", "2 2 127.0.0.1 5005 Ingresso True", "3 1  0  True", "-1 0  0 Ufficio False"},
                      Dispositivi.Select(Function(d) $"{d.NumeroDispositivo} {CInt(d.TipoConnessione)} {d.IndirizzoIP} {d.Porta} {d.Ubicazione} {d.taRead_OnlyNewRecords}"))
         Assert.Equal("Ingresso;;Ufficio;", Ubicazioni)
+        scrivi_Config("127.0.0.1;", "4370;", "7:2", "0", "Sala;")
+        Assert.Equal("7 lan 127.0.0.1 4370 Sala False", Dominio.Terminali(Path.GetFullPath("garvarenAttendant.exe.config")))
     End Sub
 
     <Fact>
@@ -57,6 +59,7 @@ Public Class Lavori
         Assert.Equal({"0001 0 0000000001 01/12/2026 09:05 000001"}, File.ReadAllLines("due.txt"))
         _presenze_exportTXTBat("bat.txt")
         _presenze_exportTXTBat("bat.txt")
+        Assert.False(_presenze_exportTXTBat(Path.Combine("manca", "bat.txt")))
         timbrate.Clear()
         _presenze_exportTXTBat("bat.txt")
         Assert.Equal({"0001 0 0000000001 01/12/2026 09:05 000001", "0001 0 0000000001 01/12/2026 09:05 000001"}, File.ReadAllLines("bat.txt"))
@@ -65,19 +68,24 @@ Public Class Lavori
     <Fact>
     Public Sub Utenti_Leggi_UnisceGliUtentiDeiTerminali()
         Terminale(1, "UTENTE;1;Rossi Mario;1;1", "ISCRIZIONE;1;11;1;123;", "ISCRIZIONE;1;10;1;1234;",
-                  "UTENTE;2;Bianchi Anna;0;0", "ISCRIZIONE;2;11;0;456;")
+                  "UTENTE;2;Bianchi Anna;0;0", "ISCRIZIONE;2;11;0;456;", "ISCRIZIONE;1;0;1;0;0A", "ISCRIZIONE;2;0;0;0;0B")
         Terminale(2, "UTENTE;3;Verdi Luca;0;1", "ISCRIZIONE;3;10;0;77;")
         Utenti_Leggi(-1)
         Assert.Equal({"1 Rossi Mario 1 1 123 1234", "2 Bianchi Anna 0 0 456 ", "3 Verdi Luca 0 1  77"}, Letti(utenti))
+        Assert.Equal({10, 11}, utenti.Take(2).Select(Function(u) CInt(u.Stringa(0))))
+        mPassEncryptKey = 5
+        Utenti_Leggi(1)
+        Assert.Equal({"3 Verdi Luca 0 1  72"}, Letti(utenti))
     End Sub
 
     <Fact>
     Public Sub Utenti_Scrivi_LasciaSoloCarteEPasswordDellaLista()
         Terminale(1)
-        utenti.AddRange({Utente(1, "Rossi Mario", "00123", "1234"), Utente(2, "Bianchi Anna", "", "")})
+        utenti.AddRange({Utente(1, "Rossi Mario", "00123", "1234"), Utente(2, "Bianchi Anna", "456", "")})
         Utenti_Scrivi(0)
         Utenti_Leggi(0)
-        Assert.Equal({"1 Rossi Mario 0 1 123 1234", "2 Bianchi Anna 0 1  "}, Letti(utenti))
+        Assert.Equal({"1 Rossi Mario 0 1 123 1234", "2 Bianchi Anna 0 1 456 "}, Letti(utenti))
+        Assert.DoesNotContain(File.ReadAllLines("terminale_1.txt"), Function(r) r.EndsWith(";0;"))
 
         utenti.Clear()
         utenti.Add(Utente(2, "Bianchi A.", "5", "6"))
@@ -85,6 +93,10 @@ Public Class Lavori
         Utenti_Leggi(0)
         Assert.Equal({"2 Bianchi A. 0 1 5 6"}, Letti(utenti))
         Assert.DoesNotContain(File.ReadAllLines("terminale_1.txt"), Function(r) r.StartsWith("ISCRIZIONE;1;"))
+        _Device_Connect(eConnessione.usb, 1, 0, 0, 5000, "", 0, 0, 0)
+        _User_DeletePassCard(1)
+        _Device_Disconnect(fnCommHandleIndex)
+        Assert.Equal({"UTENTE;1;Rossi Mario;0;1", "UTENTE;2;Bianchi A.;0;1"}, File.ReadAllLines("terminale_1.txt"))
     End Sub
 
     <Fact>
