@@ -435,7 +435,6 @@ Public Module base
         Dim tmpAnno As String
         Dim tmpMese As String
         Dim tmpGiorno As String
-        Dim tmpApparato As Object
 
         tmpAnno = CStr(Now.Year)
         tmpMese = CStr(Now.Month)
@@ -455,7 +454,6 @@ Public Module base
         Else
             tmpData = tmpAnno + tmpMese + tmpGiorno + tmpOra
         End If
-        Dim Data As DateTime
         Try
             ' When the colon-stripped text is not 14 characters, Campi stays all zero. New Date
             ' then throws and the empty Catch sends nothing to any terminal.
@@ -559,14 +557,6 @@ Public Module base
         ' The same vnPassword value goes to every connect call, whatever the connection type.
         Dim vnPassword As Long = 1263
         Dim retVal As Long
-        Const RS232_MAX_BYTE_SIZE = 8
-        Const True_ = 1              'True
-        Const False_ = 0
-        Const rs232_MESSAGE_TYPE_BINARY = &H0S
-        Const rs232_MESSAGE_TYPE_TEXT = &H1S
-        Const rs232_READ_MODE_SYNCRONOUS = &H0S
-        Const rs232_READ_MODE_ASYNCRONOUS = &H1S
-        Const rs232_MAX_PORT_AMOUNT As Byte = &H64S
         Try
             Select Case DeviceType
                 Case 0  'usb
@@ -625,43 +615,22 @@ Public Module base
     ''' </summary>
     Public Sub _ReadRecords(ByVal flagOnlyNewRecords As Boolean, ByVal abUSBFlag As Boolean, ByVal DeviceNumber As Integer, _
                    ByVal tFiltroData As Integer, Optional ByVal tDadata As String = "", Optional ByVal tAdata As String = "")
-        Dim vnMachineNumber As Integer
-        Dim avnEnrollNumber
         Dim VnEnrollnumber As Integer
-        Dim vnEMachineNumber As Integer
         Dim VerifyMode As Integer
         Dim InOutMode As Integer
-        Dim vdwYear As Integer
-        Dim vdwMonth As Integer
-        Dim vdwDay As Integer
-        Dim vdwHour As Integer
-        Dim vdwMinut As Integer
-        Dim vdwSecond As Integer
-        Dim vdwWorkCode As Integer
-        Dim tCodU As Integer
         Dim tname As String = ""
         Dim tMese As String = ""
         Dim tGiorno As String = ""
-        Dim bLoop As Integer
-        Dim vnCardNumber As Integer
         Dim anCount As Integer
         Dim Admin As Integer = 0
         Dim Pass As Integer = 0
         Dim Group As Integer = 0
-        Dim devindex As Integer
-        Dim a_data As Date
         Dim devicedate As DateTime
-        Dim intdate As Integer
         Dim iRet As Long
         Dim iTmp As Long
-        Dim VnLogIndexPos As Long
         Dim logText As String
         ' to read Log Data, You need disable the device && after read LogData, enable the device
         ' disable the device
-        Dim ii As Integer
-        Dim dd1 As Date
-        Dim dd2 As Date
-        Dim i As Integer
 
         If DeviceAttivo = True Then
             logText = ""
@@ -688,9 +657,6 @@ Public Module base
             End If
             If iRet = 1 Then
                 Application.DoEvents()
-                Dim n As Integer
-                Dim NomeC() As Integer
-                Dim kk As Integer
                 anCount = 1
                 iRet = FK_ReadAllUserID(fnCommHandleIndex)
                 ' FK_GetGeneralLogData returns 1 for each record. A return of -7 after the last
@@ -1735,7 +1701,6 @@ Public Module base
     ''' </summary>
     Public Function Registry_Leggi(ByVal Campo As String) As String
         Dim regKey As VariantType
-        Dim regValue As String
         Dim valore As String = ""
         Try
             valore = Registry.GetValue("HKEY_LOCAL_MACHINE\Software\GARVAREN Informatica srl\garvarenAttendand", Campo, regKey)
