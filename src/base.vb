@@ -134,7 +134,7 @@ Public Module base
             Lettori = Split(My.Settings.Device_IP, ";")
             For ind As Integer = 0 To nLettori - 1
                 Try
-                    Dispositivi(ind).IndirizzoIP = Lettori(ind).Substring(0)
+                    Dispositivi(ind).IndirizzoIP = Lettori(ind)
                 Catch ex As Exception
                     Dispositivi(ind).IndirizzoIP = ""
                 End Try
@@ -144,7 +144,7 @@ Public Module base
             Lettori = Split(My.Settings.Device_Port, ";")
             For ind As Integer = 0 To nLettori - 1
                 Try
-                    Dispositivi(ind).Porta = Lettori(ind).Substring(0)
+                    Dispositivi(ind).Porta = Lettori(ind)
                 Catch ex As Exception
                     Dispositivi(ind).Porta = "0"
                 End Try
@@ -156,13 +156,13 @@ Public Module base
             Lettori = Split(My.Settings.Device_Location, ";")
             For ind As Integer = 0 To nLettori - 1
                 Try
-                    Dispositivi(ind).Ubicazione = Lettori(ind).Substring(0)
+                    Dispositivi(ind).Ubicazione = Lettori(ind)
                     If Ubicazioni = "" Then
-                        If Lettori(ind).Substring(0) <> "" Then
-                            Ubicazioni = Lettori(ind).Substring(0) + ";"
+                        If Lettori(ind) <> "" Then
+                            Ubicazioni = Lettori(ind) + ";"
                         End If
                     Else
-                        Ubicazioni += Lettori(ind).Substring(0) + ";"
+                        Ubicazioni += Lettori(ind) + ";"
                     End If
                 Catch ex As Exception
                     Dispositivi(ind).Ubicazione = ""
@@ -241,9 +241,7 @@ Public Module base
         Dim tda, taa As String
         If Len(tFiltro) > 0 Then
             n_Filtro = 1
-            tda = Mid(CStr(tFiltro), 1, 8)
             tda = Mid(CStr(tFiltro), 1, 2) + "/" + Mid(CStr(tFiltro), 3, 2) + "/" + Mid(CStr(tFiltro), 5, 4)
-            taa = Mid(CStr(tFiltro), 9, 16)
             taa = Mid(CStr(tFiltro), 9, 2) + "/" + Mid(CStr(tFiltro), 11, 2) + "/" + Mid(CStr(tFiltro), 13, 4)
         Else
             n_Filtro = 0
@@ -282,9 +280,7 @@ Public Module base
         Dim tda, taa As String
         If Len(tFiltro) > 0 Then
             n_Filtro = 1
-            tda = Mid(CStr(tFiltro), 1, 8)
             tda = Mid(CStr(tFiltro), 1, 2) + "/" + Mid(CStr(tFiltro), 3, 2) + "/" + Mid(CStr(tFiltro), 5, 4)
-            taa = Mid(CStr(tFiltro), 9, 16)
             taa = Mid(CStr(tFiltro), 9, 2) + "/" + Mid(CStr(tFiltro), 11, 2) + "/" + Mid(CStr(tFiltro), 13, 4)
         Else
             n_Filtro = 0
@@ -441,7 +437,6 @@ Public Module base
         tmpGiorno = CStr(Now.Day)
         tmpOra = FormatDateTime(Now, DateFormat.ShortTime)
         tmpOra = Replace(tmpOra, " PM", "")
-        tmpOra = Replace(tmpOra, " AM", "")
         tmpOra = Replace(tmpOra, " AM", "")
         tmpOra = Replace(tmpOra, ":", "")
         If tmpMese < 10 Then tmpMese = "0" + tmpMese
@@ -827,9 +822,8 @@ Public Module base
                                     utenti(cardNumber) = garvarenUtente
                                 Case 10
                                     garvarenUtente = utenti(cardNumber)
-                                    strEnrollName = PassDecrypt(vnCardNumber)
                                     If vnCardNumber > 0 Then
-                                        garvarenUtente.Password = strEnrollName
+                                        garvarenUtente.Password = PassDecrypt(vnCardNumber)
                                     End If
                                     garvarenUtente.MachinePrivilege = Admin
                                     utenti(cardNumber) = garvarenUtente
@@ -949,16 +943,11 @@ Public Module base
             Dim tmpTimbrata As garvarenTimbrate
             tmpTimbrata = timbrate(iRec)
             Riga = tmpTimbrata.Dispositivo.ToString("0000") + ","
-            tmpTimbrata = timbrate(iRec)
             Riga += tmpTimbrata.InOut.ToString("0") + ","
-            tmpTimbrata = timbrate(iRec)
             Riga += tmpTimbrata.CardID.ToString("0000000000") + ","
             Riga += timbrate(iRec).Nome + ","
-            tmpTimbrata = timbrate(iRec)
             Riga += tmpTimbrata.Data.ToString("dd/MM/yyyy") + ","
-            tmpTimbrata = timbrate(iRec)
             Riga += tmpTimbrata.Data.ToString("HH:mm:ss") + ","
-            tmpTimbrata = timbrate(iRec)
             Riga += tmpTimbrata.Verifica.ToString("000000")
             objWriter.WriteLine(Riga)
         Next
@@ -977,15 +966,10 @@ Public Module base
             Dim tmpTimbrata As garvarenTimbrate
             tmpTimbrata = timbrate(iRec)
             Riga = tmpTimbrata.Dispositivo.ToString("0000") + " "
-            tmpTimbrata = timbrate(iRec)
             Riga += tmpTimbrata.InOut.ToString("0") + " "
-            tmpTimbrata = timbrate(iRec)
             Riga += tmpTimbrata.CardID.ToString("0000000000") + " "
-            tmpTimbrata = timbrate(iRec)
             Riga += tmpTimbrata.Data.ToString("dd/MM/yyyy") + " "
-            tmpTimbrata = timbrate(iRec)
             Riga += tmpTimbrata.Data.ToString("HH:mm") + " "
-            tmpTimbrata = timbrate(iRec)
             Riga += tmpTimbrata.Verifica.ToString("000000")
             objWriter.WriteLine(Riga)
         Next
@@ -1006,15 +990,10 @@ Public Module base
                         Dim tmpTimbrata As garvarenTimbrate
                         tmpTimbrata = timbrate(iRec)
                         Riga = tmpTimbrata.Dispositivo.ToString("0000") + " "
-                        tmpTimbrata = timbrate(iRec)
                         Riga += tmpTimbrata.InOut.ToString("0") + " "
-                        tmpTimbrata = timbrate(iRec)
                         Riga += tmpTimbrata.CardID.ToString("0000000000") + " "
-                        tmpTimbrata = timbrate(iRec)
                         Riga += tmpTimbrata.Data.ToString("dd/MM/yyyy") + " "
-                        tmpTimbrata = timbrate(iRec)
                         Riga += tmpTimbrata.Data.ToString("HH:mm") + " "
-                        tmpTimbrata = timbrate(iRec)
                         Riga += tmpTimbrata.Verifica.ToString("000000")
                         sw.WriteLine(Riga)
                     Next
@@ -1082,7 +1061,7 @@ Public Module base
         Dim Index As Integer = 0
         Dim bTmpData(20079) As Byte
         Dim vnCardNumber As Long = 0
-        Dim Name As String = 0
+        Dim Name As String = ""
         Dim nFace As Integer
         Dim nFaceLen As Integer
 
@@ -1093,8 +1072,7 @@ Public Module base
             If iret <> 0 Then
                 If iret = 1 Then
                     ' write all the user ID
-                    Dim tmpVar As Integer = utenti.Count
-                    For Index = 1 To tmpVar
+                    For Index = 1 To utenti.Count
                         vnEnrollNumber = utenti(Index - 1).EnrollNumber
                         Name = utenti(Index - 1).UserName
                         iret = FK_SetUserName(fnCommHandleIndex, vnEnrollNumber, Name)
@@ -1297,7 +1275,7 @@ Public Module base
     ''' the read fails, mBellInfo keeps its previous value.
     ''' </summary>
     Public Sub _leggiCampanelle()
-        Dim ar((1023 + 2) - 1) As Byte
+        Dim ar(1024) As Byte
         Dim Result As Long
         Application.DoEvents()
         Try
@@ -1312,8 +1290,7 @@ Public Module base
                     If x Is Nothing Then
                         ' The fallback is a new BELLINFO whose arrays are Nothing, because
                         ' Initialize is not called.
-                        Dim temp As New BELLINFO
-                        mBellInfo = CType(temp, BELLINFO)
+                        mBellInfo = New BELLINFO
                     Else
                         mBellInfo = CType(x, BELLINFO)
                     End If
@@ -1331,7 +1308,7 @@ Public Module base
     Public mBellInfo As BELLINFO
 
     Public Sub _scriviCampanelle()
-        Dim ar((1023 + 2) - 1) As Byte
+        Dim ar(1024) As Byte
         Dim Result As Long
         ConvertStructureToByteArray(mBellInfo, ar)
         Result = FK_EnableDevice(fnCommHandleIndex, 0)
@@ -1726,9 +1703,9 @@ Public Module base
             datiIP = Split(IndirizzoIP, ".")
             For i As Integer = 0 To datiIP.Length - 1
                 If i = 0 Then
-                    indirizzoFormattato = CStr(CInt(datiIP(i).Substring(0)))
+                    indirizzoFormattato = CStr(CInt(datiIP(i)))
                 Else
-                    indirizzoFormattato += "." + CStr(CInt(datiIP(i).Substring(0)))
+                    indirizzoFormattato += "." + CStr(CInt(datiIP(i)))
                 End If
             Next
         End If
