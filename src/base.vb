@@ -617,9 +617,9 @@ Public Module base
         Dim tMese As String = ""
         Dim tGiorno As String = ""
         Dim anCount As Integer
+        Dim valid As Integer = 0
         Dim Admin As Integer = 0
-        Dim Pass As Integer = 0
-        Dim Group As Integer = 0
+        Dim Backup As Integer = 0
         Dim devicedate As DateTime
         Dim iRet As Long
         Dim iTmp As Long
@@ -661,11 +661,11 @@ Public Module base
                     iRet = FK_GetGeneralLogData(fnCommHandleIndex, VnEnrollnumber, VerifyMode, InOutMode, devicedate)
                     If iRet = 1 Then
                         Call _funcMakeGeneralLogFileData(anCount, VnEnrollnumber, VerifyMode, InOutMode, devicedate)
-                        ' The log's id is saved and put back after fK_GetAllUserID, so the name
+                        ' The log's id is saved and put back after FK_GetAllUserID, so the name
                         ' lookup and CardID use the id from the log record.
                         Dim s As Integer = VnEnrollnumber
                         ' get the User Privilege from User ID
-                        iTmp = fK_GetAllUserID(fnCommHandleIndex, VnEnrollnumber, Group, Pass, Admin)
+                        iTmp = FK_GetAllUserID(fnCommHandleIndex, VnEnrollnumber, Backup, Admin, valid)
                         VnEnrollnumber = s
                         ' get the User Name from User ID
                         Try
@@ -744,7 +744,7 @@ Public Module base
         Dim strEnrollName As String = ""
         Dim Admin As Integer
         Dim Pass As Integer
-        Dim Group As Integer
+        Dim Backup As Integer
         Dim AccessTimeStart As Integer
         Dim AccessTimeEnd As Integer
         Dim Duration As Integer
@@ -752,7 +752,7 @@ Public Module base
         Dim vnCardNumber As Integer = 0
         Dim nIndice As Integer = 0
         Dim bTmpData(20079) As Byte
-        Dim cardNumber As Long = 0
+        Dim userIndex As Long = 0
         Dim nCardNumber As StringBuilder = New System.Text.StringBuilder(255)
         If DeviceAttivo = True Then
             Application.DoEvents()
@@ -769,7 +769,7 @@ Public Module base
                     Do
                         vnEnrollNumber = nIndice
                         ' get all the user ID's or Enrollment Numbers
-                        idwErrorCode = FK_GetAllUserID(fnCommHandleIndex, vnEnrollNumber, Group, Admin, valid)
+                        idwErrorCode = FK_GetAllUserID(fnCommHandleIndex, vnEnrollNumber, Backup, Admin, valid)
                         strEnrollName = Space(256)
                         idwErrorCode = FK_GetUserName(fnCommHandleIndex, vnEnrollNumber, strEnrollName)
                         If idwErrorCode = -7 Then
@@ -804,37 +804,37 @@ Public Module base
                     nIndice = nIndice + 1
                     vnEnrollNumber = nIndice
                     '   get all the user ID's or Enrollment Numbers
-                    idwErrorCode = FK_GetAllUserID(fnCommHandleIndex, vnEnrollNumber, Group, Admin, valid)
+                    idwErrorCode = FK_GetAllUserID(fnCommHandleIndex, vnEnrollNumber, Backup, Admin, valid)
                     '   get the user download info
                     If idwErrorCode = 1 Then
-                        idwErrorCode = FK_GetEnrollData(fnCommHandleIndex, vnEnrollNumber, Group, Admin, bTmpData, vnCardNumber)
-                        ' Only users found by the first pass are updated, and cardNumber here is
+                        idwErrorCode = FK_GetEnrollData(fnCommHandleIndex, vnEnrollNumber, Backup, Admin, bTmpData, vnCardNumber)
+                        ' Only users found by the first pass are updated, and userIndex here is
                         ' their index in utenti. Backup code 0 stores the fingerprint data, 10 the
                         ' password and 11 the card number, the same codes used when writing.
-                        cardNumber = Utenti_TrovaCodice(vnEnrollNumber)
-                        If cardNumber >= 0 Then
-                            Select Case Group
+                        userIndex = Utenti_TrovaCodice(vnEnrollNumber)
+                        If userIndex >= 0 Then
+                            Select Case Backup
                                 Case 0
-                                    garvarenUtente = utenti(cardNumber)
+                                    garvarenUtente = utenti(userIndex)
                                     garvarenUtente.Impronta = vnCardNumber.ToString()
                                     garvarenUtente.MachinePrivilege = Admin
                                     garvarenUtente.Stringa = bTmpData.Clone()
-                                    utenti(cardNumber) = garvarenUtente
+                                    utenti(userIndex) = garvarenUtente
                                 Case 10
-                                    garvarenUtente = utenti(cardNumber)
+                                    garvarenUtente = utenti(userIndex)
                                     If vnCardNumber > 0 Then
                                         garvarenUtente.Password = PassDecrypt(vnCardNumber)
                                     End If
                                     garvarenUtente.MachinePrivilege = Admin
-                                    utenti(cardNumber) = garvarenUtente
+                                    utenti(userIndex) = garvarenUtente
                                 Case 11
-                                    garvarenUtente = utenti(cardNumber)
-                                    idwErrorCode = FK_GetEnrollDataWithString(fnCommHandleIndex, vnEnrollNumber, Group, Admin, nCardNumber)
+                                    garvarenUtente = utenti(userIndex)
+                                    idwErrorCode = FK_GetEnrollDataWithString(fnCommHandleIndex, vnEnrollNumber, Backup, Admin, nCardNumber)
                                     If vnCardNumber > 0 Then
                                         garvarenUtente.CardID = vnCardNumber.ToString()
                                     End If
                                     garvarenUtente.MachinePrivilege = Admin
-                                    utenti(cardNumber) = garvarenUtente
+                                    utenti(userIndex) = garvarenUtente
                                 Case 20
                                 Case 12
                             End Select
@@ -870,11 +870,11 @@ Public Module base
     Public Sub _User_DeletePassCard(ByVal DeviceNumber As Integer)
         Dim nEnroll As Integer
         Dim iRet As Integer
-        Dim iErrOld As Integer = 0
+        Dim nIndice As Integer = 0
         Dim vnCardNumber As Integer
+        Dim nBackup As Integer
         Dim nAdmin As Integer
-        Dim nPass As Integer
-        Dim nFace As Integer
+        Dim nValid As Integer
         Dim bTmpData(20079) As Byte
 
         Application.DoEvents()
@@ -885,16 +885,16 @@ Public Module base
                 Application.DoEvents()
                 ' read all the user ID's or Enrollment Numbers
                 iRet = FK_ReadAllUserID(fnCommHandleIndex)
-                iErrOld = 0
+                nIndice = 0
                 Do
-                    iErrOld = iErrOld + 1
+                    nIndice = nIndice + 1
                     ' get all the user ID's or Enrollment Numbers
-                    nEnroll = iErrOld
-                    iRet = FK_GetAllUserID(fnCommHandleIndex, nEnroll, nAdmin, nPass, nFace)
+                    nEnroll = nIndice
+                    iRet = FK_GetAllUserID(fnCommHandleIndex, nEnroll, nBackup, nAdmin, nValid)
                     If iRet = 1 Then
                         ' get the user info from User ID 
-                        iRet = FK_GetEnrollData(fnCommHandleIndex, nEnroll, nAdmin, nPass, bTmpData, vnCardNumber)
-                        Select Case nAdmin
+                        iRet = FK_GetEnrollData(fnCommHandleIndex, nEnroll, nBackup, nAdmin, bTmpData, vnCardNumber)
+                        Select Case nBackup
                             Case 0
                             Case 10
                                 iRet = FK_DeleteEnrollData(fnCommHandleIndex, nEnroll, 10)
@@ -1068,7 +1068,7 @@ Public Module base
         Application.DoEvents()
         If DeviceAttivo = True Then
             _User_DeletePassCard(fnCommHandleIndex)  ' delete all of have Card Number && Password in machine
-            iret = FK_ENABLEDEVICE(fnCommHandleIndex, 0)  ' Disable the device
+            iret = FK_EnableDevice(fnCommHandleIndex, 0)  ' Disable the device
             If iret <> 0 Then
                 If iret = 1 Then
                     ' write all the user ID
@@ -1077,10 +1077,10 @@ Public Module base
                         Name = utenti(Index - 1).UserName
                         iret = FK_SetUserName(fnCommHandleIndex, vnEnrollNumber, Name)
                         ' -7 from FK_SetUserName stops writing the remaining users. -6 creates the
-                        ' user's info with fK_SetUserInfo before the card and password are stored.
+                        ' user's info with FK_SetUserInfo before the card and password are stored.
                         If iret = -7 Then Exit For
                         If iret = -6 Then
-                            iret = fK_SetUserInfo(fnCommHandleIndex, vnEnrollNumber, Name, 0, 0, 0, 0, 0, 0, 0)
+                            iret = FK_SetUserInfo(fnCommHandleIndex, vnEnrollNumber, Name, 0, 0, 0, 0, 0, 0, 0)
                         End If
 
                         Dim strCardID As String
@@ -1105,7 +1105,7 @@ Public Module base
                     Next
 
                     'enable the device
-                    iret = FK_ENABLEDEVICE(fnCommHandleIndex, 1)
+                    iret = FK_EnableDevice(fnCommHandleIndex, 1)
                 End If
                 FK_DisConnect(fnCommHandleIndex)
                 DeviceAttivo = False

@@ -185,7 +185,7 @@ Public Module SDK
     ''' <summary>
     ''' Creates the user (privilege 0, enabled) or renames it.
     ''' </summary>
-    Public Function fK_SetUserInfo(ByVal Handle As Integer, ByVal Utente As Integer, ByVal Nome As String, ByVal Dispositivo As Integer, ByVal WorkCode As Integer,
+    Public Function FK_SetUserInfo(ByVal Handle As Integer, ByVal Utente As Integer, ByVal Nome As String, ByVal Dispositivo As Integer, ByVal WorkCode As Integer,
                                    ByVal InizioAccesso As Integer, ByVal FineAccesso As Integer, ByVal Carta As Integer, ByVal Password As Integer, ByVal Durata As Integer) As Integer
         If FK_SetUserName(Handle, Utente, Nome) = -6 Then Aperti(Handle).Righe.Add({"UTENTE", CStr(Utente), Nome, "0", "1"})
         Return 1
