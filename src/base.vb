@@ -554,13 +554,13 @@ Public Module base
         Dim retVal As Long
         Try
             Select Case DeviceType
-                Case 0  'usb
+                Case eConnessione.usb
                     fnCommHandleIndex = FK_ConnectUSB(vnMachineNumber, vnPassword)
                 Case 1  'comm
                     vpszIPAddress2 = ""
                     Dim stringLen As Long = 0
                     fnCommHandleIndex = FK_ConnectComm(vnMachineNumber, vnCommPort, vnCommBaudrate, vpszIPAddress2, stringLen, vnPassword, vnTimeOut)
-                Case 2 ' tcp    
+                Case eConnessione.lan
                     fnCommHandleIndex = FK_ConnectNet(vnMachineNumber, vpszIPAddress, vpszNetPort, vnTimeOut, vnProtocolType, vpszNetPassword, vnPassword)
             End Select
             If fnCommHandleIndex > 0 Then
